@@ -345,10 +345,8 @@ namespace Registry
                     if (subkey != null)
                     {
                         value = RegistrySerializer.GetRegistryValue<T>(subkey, name);
-                        // A primitive is reported as found whenever the key exists, even if the
-                        // value name is absent; only a string can report false through a null
-                        // value.
-                        return valueType == typeof (string) ? value != null : true;
+                        // A primitive or string is reported as found only when its value exists.
+                        return subkey.GetValue(name) != null;
 
                     }
                 }
@@ -524,7 +522,9 @@ namespace Registry
                     {
                         using (var objectKey = RegistrySerializer.OpenSubKey(subkey, change.PropertyName, true))
                         {
-                            if (objectKey != null)
+                            // A subkey whose type trail names another type was not written by this
+                            // commit: it is the earlier setting that the commit refused to overwrite.
+                            if (objectKey != null && RegistrySerializer.GetRegistryValue<string>(objectKey, string.Empty) == change.PropertyType.FullName)
                                 subkey.DeleteSubKeyTree(change.PropertyName, false);
                         }
                     }

@@ -1,0 +1,12 @@
+namespace Registry
+{
+    /// <summary>
+    /// The kind of change that a staged RegistryConfigurationChange applies.
+    /// </summary>
+    internal enum OperationType
+    {
+        Add,
+        Change,
+        Delete
+    }
+}
