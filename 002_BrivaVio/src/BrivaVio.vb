@@ -179,6 +179,32 @@ Module BrivaVio
             ' on the previous writer.
             SetupLogging()
 
+            WriteCoreInfo(filename, aaPath)
+        Catch e As Exception
+            Console.WriteLine("ERROR: " + e.ToString())
+        Finally
+            Try
+                Console.WriteLine("Shutting down API...")
+
+                EFSAAUtil.ShutdownLogger()
+            Catch
+
+            End Try
+
+            Try
+
+                ' The Console writers point at logSW, so nothing may write to Console after
+                ' this call.
+                FinalizeLogging()
+                EFSAAUtil.CreateAppExitThread()
+
+            Catch
+
+            End Try
+        End Try
+    End Sub
+
+    Sub WriteCoreInfo(filename As String, aaPath As String)
             Console.WriteLine("Initializing API...")
             validatedAACorePath = EFSAAUtil.Initialize(aaPath)
             EFSAACOREUtil.Initialize()
@@ -310,28 +336,6 @@ Module BrivaVio
             coreClient = Nothing
 
             Console.WriteLine("SUCCESS")
-        Catch e As Exception
-            Console.WriteLine("ERROR: " + e.ToString())
-        Finally
-            Try
-                Console.WriteLine("Shutting down API...")
-
-                EFSAAUtil.ShutdownLogger()
-            Catch
-
-            End Try
-
-            Try
-
-                ' The Console writers point at logSW, so nothing may write to Console after
-                ' this call.
-                FinalizeLogging()
-                EFSAAUtil.CreateAppExitThread()
-
-            Catch
-
-            End Try
-        End Try
     End Sub
 
     Private Function ConvertSysinfo(sysinfo As Object) As Object
@@ -545,9 +549,9 @@ Module BrivaVio
         retVal.Add("message", statusinfo.Message)
         retVal.Add("status", statusinfo.Status)
 
-        ' The separator is added before every non-empty message, the first included. Messages
-        ' "A" then "B" give "; A; B".
-        If (statusinfo.Message IsNot Nothing) AndAlso (statusinfo.Message.Length > 0) Then
+        ' The separator is added between non-empty messages only. Messages "A" then "B" give
+        ' "A; B".
+        If (statusinfo.Message IsNot Nothing) AndAlso (statusinfo.Message.Length > 0) AndAlso (overallMessage.Length > 0) Then
             overallMessage = overallMessage & "; "
         End If
         overallMessage = overallMessage + statusinfo.Message
