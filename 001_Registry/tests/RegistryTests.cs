@@ -38,8 +38,7 @@ namespace Registry.Tests
     /// </summary>
     public abstract class RegistryFixture : IDisposable
     {
-        protected const string Root = "Software\\RegistryLibraryTests";
-        protected readonly string KeyPath = Root + "\\" + Guid.NewGuid().ToString("N");
+        protected readonly string KeyPath = "Software\\RegistryLibraryTests-" + Guid.NewGuid().ToString("N");
         protected readonly RegistryConfigurationService Service;
 
         protected RegistryFixture()

@@ -15,8 +15,8 @@ Namespace QUASAREL
     ''' so that the runtime asks the AssemblyResolve handler to load them from that folder.
     ''' </summary>
     Public Class EFSAAUtil
-        Public Const CLIENT_ASSEMBLY As String = "CoreClient"
-        Public Const API_NAMESPACE As String = "CoreApi."
+        Friend Const CLIENT_ASSEMBLY As String = "CoreClient"
+        Friend Const API_NAMESPACE As String = "CoreApi."
 
         Private Shared clientAssemblyPath As String
 
