@@ -417,6 +417,8 @@ namespace Registry
                     }
                     else
                     {
+                        // Only the last object setting's key is closed in finally, so close the one before.
+                        if (deepSubkey != null) deepSubkey.Close();
                         deepSubkey = RegistrySerializer.OpenSubKey(subkey, propertyName, true);
                         if (deepSubkey == null)
                         {
@@ -514,9 +516,9 @@ namespace Registry
                 {
                     if (change.PropertyType.IsPrimitive || change.PropertyType == typeof (string))
                     {
-                        // Rollback removes added values and restores originals for changed or
-                        // deleted ones.
-                        subkey.DeleteValue(change.PropertyName);
+                        // Rollback removes added values, if the commit got as far as writing them,
+                        // and restores originals for changed ones.
+                        subkey.DeleteValue(change.PropertyName, false);
                     }
                     else
                     {
@@ -531,8 +533,9 @@ namespace Registry
                 }
 
                 // Take care of modifications and deletions next because they bring back rows that exist.  The read
-                // functions will create these keys if they don't exist.
-                foreach (var change in attemptedChanges.Where(x => x.ChangeType == OperationType.Change || x.ChangeType == OperationType.Delete))
+                // functions will create these keys if they don't exist.  A staged delete records no type or original
+                // value, so it is skipped; deletes run after every write, so a failed write has deleted nothing.
+                foreach (var change in attemptedChanges.Where(x => (x.ChangeType == OperationType.Change || x.ChangeType == OperationType.Delete) && x.PropertyType != null))
                 {
                     if (change.PropertyType.IsPrimitive || change.PropertyType == typeof (string))
                     {

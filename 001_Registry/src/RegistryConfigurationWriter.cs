@@ -85,9 +85,9 @@ namespace Registry
             // uncommitted writes.
             if (_pendingChanges.TryGetValue(name, out change))
             {
-                // Return a copy of the pending new value
-                value = change.NewValue.DeepCopyAs<T>();
-                return true;
+                // Return a copy of the pending new value; a staged delete reads as missing
+                value = change.ChangeType == OperationType.Delete ? default(T) : change.NewValue.DeepCopyAs<T>();
+                return change.ChangeType != OperationType.Delete;
             }
 
             return _service.TryReadDataFromRegistry(name, out value);
@@ -102,9 +102,14 @@ namespace Registry
             // that don't exist in the registry as saved settings
             foreach (var change in _pendingChanges.Where(change => change.Value.NewValue is T))
             {
-                // Staged values overwrite or extend the registry results, but a staged delete is
-                // not removed from them.
+                // Staged values overwrite or extend the registry results.
                 settings[change.Key] = change.Value.NewValue.DeepCopyAs<T>();
+            }
+
+            // Staged deletes are removed from them.
+            foreach (var change in _pendingChanges.Where(change => change.Value.ChangeType == OperationType.Delete))
+            {
+                settings.Remove(change.Key);
             }
 
             return settings;
@@ -135,7 +140,7 @@ namespace Registry
             var change = new RegistryConfigurationChange
             {
                 PropertyName = name,
-                PropertyType = newValue.GetType(),
+                PropertyType = typeof (T),
                 NewValue = newValue.DeepCopy(),
             };
 

@@ -171,6 +171,13 @@ namespace Registry.Tests
             int count;
             Assert.Equal("staged", ReadString("name"));
             Assert.False(Service.TryReadSingleSetting("count", out count));
+
+            using (var writer = Service.GetWriter())
+            {
+                writer.WriteSetting<string>("name", null);
+                writer.CommitChanges();
+            }
+            Assert.Null(ReadString("name"));
         }
 
         [Fact]
@@ -190,6 +197,14 @@ namespace Registry.Tests
                 Assert.Equal(new[] { "a", "b" }, all.Keys.OrderBy(k => k));
                 Assert.Equal("B", all["b"].Name);
             }
+
+            using (var writer = Service.GetWriter())
+            {
+                writer.DeleteSetting("a");
+                Sample deleted;
+                Assert.False(writer.TryReadSetting("a", out deleted));
+                Assert.Equal(new[] { "b" }, writer.ReadAllSettings<Sample>().Keys);
+            }
         }
 
         [Fact]
@@ -202,6 +217,8 @@ namespace Registry.Tests
             {
                 writer.WriteSetting("name", "after");
                 writer.WriteSetting("sample", new Other { Name = "o" });
+                writer.WriteSetting("added", 1);
+                writer.DeleteSetting("name2");
                 Assert.Throws<InvalidOperationException>(() => writer.CommitChanges());
             }
 
