@@ -31,7 +31,7 @@ Module BrivaVio
     ''' </summary>
     Private ReadOnly FuncConvertMetadataProcessor As Object = New DelegateConvertCollectionValue(AddressOf ConvertMetadataProcessor)
     Private ReadOnly FuncConvertMetadataVolume As Object = New DelegateConvertCollectionValue(AddressOf ConvertMetadataVolume)
-    Private ReadOnly FuncConvertMetadataIpAddress As Object = New DelegateConvertCollectionValue(AddressOf ConvertMetadataIPAddress)
+    Private ReadOnly FuncConvertMetadataIPAddress As Object = New DelegateConvertCollectionValue(AddressOf ConvertMetadataIPAddress)
     Private ReadOnly FuncConvertDashboardInfoAgent As Object = New DelegateConvertCollectionValue(AddressOf ConvertDashboardInfoAgent)
     Private ReadOnly FuncConvertDashboardInfoRepository As Object = New DelegateConvertCollectionValue(AddressOf ConvertDashboardInfoRepository)
     Private ReadOnly FuncConvertEventInfo As Object = New DelegateConvertCollectionValue(AddressOf ConvertEventInfo)
@@ -58,7 +58,6 @@ Module BrivaVio
     Sub SetupLogging()
         Try
             logFS = New FileStream("BrivaVio.log.txt", FileMode.Create)
-            Dim val = Console.Out
             logSW = New StreamWriter(logFS)
             logSW.AutoFlush = True
 
@@ -116,8 +115,7 @@ Module BrivaVio
         Dim referencedAssembly = Array.Find(System.Reflection.Assembly.GetExecutingAssembly.GetReferencedAssemblies(), Function(p As System.Reflection.AssemblyName) p.Name.Equals(e.Name))
         Dim targetAssembly As System.Reflection.Assembly = Nothing
         If referencedAssembly Is Nothing Then
-            Dim thisAssembly As New System.Reflection.AssemblyName(e.Name)
-            Dim thisPath As String = Path.Combine(validatedAACorePath, thisAssembly.Name & ".dll")
+            Dim thisPath As String = Path.Combine(validatedAACorePath, name.Name & ".dll")
             If File.Exists(thisPath) Then
                 targetAssembly = System.Reflection.Assembly.LoadFrom(thisPath)
             End If
@@ -329,9 +327,9 @@ Module BrivaVio
             ' Written only after every section has been gathered, so any earlier exception
             ' leaves no new file. Encoding.UTF8 makes StreamWriter write a byte order mark
             ' first.
-            Dim fileStream As StreamWriter = New StreamWriter(filename, False, Encoding.UTF8)
-            fileStream.Write(rlist.ToString())
-            fileStream.Close()
+            Dim rlistWriter As StreamWriter = New StreamWriter(filename, False, Encoding.UTF8)
+            rlistWriter.Write(rlist.ToString())
+            rlistWriter.Close()
 
             coreClient = Nothing
 
@@ -358,7 +356,7 @@ Module BrivaVio
             {"isec2instance", metadata.IsEc2Instance},
             {"cpus", ConvertAACollection(metadata.Processors, FuncConvertMetadataProcessor, False)},
             {"volumes", ConvertAACollection(metadata.Volumes, FuncConvertMetadataVolume, False)},
-            {"ipaddresses", ConvertAACollection(metadata.IPAddresses, FuncConvertMetadataIpAddress, False)}
+            {"ipaddresses", ConvertAACollection(metadata.IPAddresses, FuncConvertMetadataIPAddress, False)}
         }
     End Function
     Private Function ConvertMetadataProcessor(v As Object) As Object

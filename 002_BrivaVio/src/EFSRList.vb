@@ -26,7 +26,7 @@ Public Class EFSRList
                 out.Append(", ")
             End If
             sep = True
-            out.Append(Me.SafeUrlEncode(iter.Current.Key.ToString()))
+            out.Append(Me.SafeUrlEncode(iter.Current.Key))
             out.Append("=")
             ' Nested lists are written unencoded so their own parentheses mark the nesting.
             If TypeOf iter.Current.Value Is EFSRList Then
