@@ -20,10 +20,9 @@ namespace Registry
 		public static T DeepCopy<T>(this T input)
 		{
 			// If it's null, return immediately
-            var inputReference = (object)input;
 			// The cast to object lets a null reference be detected for an unconstrained T without
 			// boxing surprises for value types.
-			if (inputReference == null)
+			if ((object)input == null)
 				return default(T);
 
 			// GetType is the runtime type, so a derived instance passed as its base type fails the

@@ -368,7 +368,7 @@ namespace Registry
                         // it; reading as any other type is refused.
                         if (vesselTypeName.Trim() != typeof (T).FullName.Trim())
                         {
-                            throw new InvalidOperationException(string.Format("Cannot Read Settings That Were Written With Another Object Type"));
+                            throw new InvalidOperationException("Cannot Read Settings That Were Written With Another Object Type");
                         }
 
                         RegistrySerializer.DeserializeFromRegistry(value, subkey, valueType);

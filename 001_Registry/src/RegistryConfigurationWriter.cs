@@ -145,12 +145,12 @@ namespace Registry
             };
 
             // Try to read the current value to decide between a change and an add
-            T oldPrimitiveValue;
+            T oldValue;
             // The value staged last decides Add or Change by what is in the registry now, not by
             // what was staged earlier.
-            if (_service.TryReadDataFromRegistry(name, out oldPrimitiveValue))
+            if (_service.TryReadDataFromRegistry(name, out oldValue))
             {
-                change.OriginalValue = oldPrimitiveValue;
+                change.OriginalValue = oldValue;
                 change.ChangeType = OperationType.Change;
             }
             else
