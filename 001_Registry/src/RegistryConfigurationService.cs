@@ -532,10 +532,10 @@ namespace Registry
                     }
                 }
 
-                // Take care of modifications and deletions next because they bring back rows that exist.  The read
+                // Take care of modifications next because they bring back rows that exist.  The read
                 // functions will create these keys if they don't exist.  A staged delete records no type or original
-                // value, so it is skipped; deletes run after every write, so a failed write has deleted nothing.
-                foreach (var change in attemptedChanges.Where(x => (x.ChangeType == OperationType.Change || x.ChangeType == OperationType.Delete) && x.PropertyType != null))
+                // value to restore, and deletes run after every write, so a failed write has deleted nothing.
+                foreach (var change in attemptedChanges.Where(x => x.ChangeType == OperationType.Change))
                 {
                     if (change.PropertyType.IsPrimitive || change.PropertyType == typeof (string))
                     {

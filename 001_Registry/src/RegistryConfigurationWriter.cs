@@ -85,9 +85,16 @@ namespace Registry
             // uncommitted writes.
             if (_pendingChanges.TryGetValue(name, out change))
             {
-                // Return a copy of the pending new value; a staged delete reads as missing
-                value = change.ChangeType == OperationType.Delete ? default(T) : change.NewValue.DeepCopyAs<T>();
-                return change.ChangeType != OperationType.Delete;
+                // A staged delete reads as missing
+                if (change.ChangeType == OperationType.Delete)
+                {
+                    value = default(T);
+                    return false;
+                }
+
+                // Return a copy of the pending new value
+                value = change.NewValue.DeepCopyAs<T>();
+                return true;
             }
 
             return _service.TryReadDataFromRegistry(name, out value);
